@@ -73,9 +73,9 @@ Module Module1
     Private Function SetDefaultPrinter(ByVal sPrinter As String) As Boolean
         Try
             Shell( _
-            String.Format("rundll32 printui.dll,PrintUIEntry /y /n ""{0}""", sPrinter), AppWinStyle.MinimizedFocus)
+            String.Format("rundll32 printui.dll,PrintUIEntry /y /n ""{0}""", sPrinter), AppWinStyle.MinimizedFocus, True)
 
-            ' True only means rundll32 was started. Shell does not wait for it to finish.
+            ' True once rundll32 has finished: Shell waits for it, so the printer is switched.
             Return True
         Catch ex As Exception
             Return False
