@@ -56,6 +56,11 @@ Module Module1
             sDatei = sVerzeichnis & "\PrinterDriver.xml"
             bSuccess = WriteTemplate(sDatei)
         End If
+        If Not bSuccess Then
+            ' The template keeps its old paper size, so the drawing is not printed.
+            Console.Error.WriteLine("{0} could not be read or written: the drawing is not printed", sDatei)
+            Environment.Exit(1)
+        End If
 
         ' Drucker auswählen
         sPrinterName = GetPrinterName("SYSTEM\CurrentControlSet\Control\Print\Printers", "Trotec Engraver v10.4.0")

@@ -19,7 +19,7 @@ Public Class ProgramTests
         Directory.Delete(Work, True)
     End Sub
 
-    Private Function Start(ByVal sProgram As String, ByVal sArgument As String) As String
+    Private Function Start(ByVal sProgram As String, ByVal sArgument As String, Optional ByVal nExitCode As Integer = 0) As String
         Dim Info As New ProcessStartInfo(sProgram) With {.RedirectStandardOutput = True}
         Info.ArgumentList.Add(sArgument)
         Info.Environment("CAD4U_PAPERSIZE") = "A4 210,5x297"
@@ -30,14 +30,14 @@ Public Class ProgramTests
         Using Program As Process = Process.Start(Info)
             Dim sOutput As String = Program.StandardOutput.ReadToEnd()
             Program.WaitForExit()
-            Assert.Equal(0, Program.ExitCode)
+            Assert.Equal(nExitCode, Program.ExitCode)
             Return sOutput
         End Using
     End Function
 
-    Private Function RunProgram() As String
+    Private Function RunProgram(Optional ByVal nExitCode As Integer = 0) As String
         Dim sConfiguration As String = New DirectoryInfo(AppContext.BaseDirectory).Parent.Name
-        Return Start("mono", Path.Combine(Root, "src", "bin", sConfiguration, "net48", "CAD4UTrotec.exe"))
+        Return Start("mono", Path.Combine(Root, "src", "bin", sConfiguration, "net48", "CAD4UTrotec.exe"), nExitCode)
     End Function
 
     <Fact>
@@ -48,10 +48,11 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub PrintsAndWritesNoTemplateWhereThereIsNone()
+    Public Sub FailsAndPrintsNothingWhereThereIsNoTemplate()
         File.Delete(Template)
-        Assert.Contains("printed on", RunProgram())
+        Assert.DoesNotContain("printed", RunProgram(1))
         Assert.False(File.Exists(Template))
+        Assert.False(File.Exists(Path.Combine(Work, "default-printer")))
     End Sub
 
     <Fact>
