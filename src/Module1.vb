@@ -184,6 +184,7 @@ Module Module1
         RegKey = LocalMachine.OpenSubKey(RegKeyPath)
         ' Alles Untereinträge auflisten
         PrinterList = RegKey.GetSubKeyNames()
+        RegKey.Close()
         GetPrinterName = ""
         ' Untereinträge auflisten
         For iIndex = LBound(PrinterList) To UBound(PrinterList)
