@@ -138,7 +138,7 @@ Module Module1
                 iPos = sLine.IndexOf(CharSearch)
                 If iPos <> -1 Then
                     'gefunden
-                    iPos1 = sLine.IndexOf(CType("""", String))
+                    iPos1 = sLine.IndexOf("""")
                     ' Keeps the line up to and including its first quote, then writes the new
                     ' value and closes the tag. Any text after that value is lost.
                     sNewLine = sLine.Substring(0, iPos1 + 1)
